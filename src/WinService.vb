@@ -1150,6 +1150,16 @@ Public Class WinService
         regKey.SetValue("status", "FALSE")
 
     End Sub
+    Sub SetLastDate(ByVal LastDate As String)
+        Dim regKey As Microsoft.Win32.RegistryKey
+        regKey = My.Computer.Registry.LocalMachine.CreateSubKey("Software\SYSAVEL\DailyReport")
+        regKey.SetValue("LastDate", LastDate)
+    End Sub
+    Sub SetLastTime(ByVal LastTime As Integer)
+        Dim regKey As Microsoft.Win32.RegistryKey
+        regKey = My.Computer.Registry.LocalMachine.CreateSubKey("Software\SYSAVEL\DailyReport")
+        regKey.SetValue("LastTime", LastTime)
+    End Sub
     Function GETLastTime() As Integer
         Try
             Dim regKey As Microsoft.Win32.RegistryKey
@@ -1187,8 +1197,8 @@ Public Class WinService
 
             ' StreamWriter does not create folders, so every log writer depends on this folder
             ' existing.
-            If Directory.Exists(My.Application.Info.DirectoryPath & "\Log\" & foldeNametoday) = False Then
-                Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\Log\" & foldeNametoday)
+            If Directory.Exists(My.Application.Info.DirectoryPath & "\log\" & foldeNametoday) = False Then
+                Directory.CreateDirectory(My.Application.Info.DirectoryPath & "\log\" & foldeNametoday)
 
 
             End If
@@ -1196,14 +1206,14 @@ Public Class WinService
             Dim foldeName As String
 
             foldeName = Format(DateAdd(DateInterval.Day, -7, Date.Now), "yyyyMMdd")
-            If Directory.Exists(My.Application.Info.DirectoryPath & "\Log\" & foldeName) Then
+            If Directory.Exists(My.Application.Info.DirectoryPath & "\log\" & foldeName) Then
                 Dim foldername1 As Object
                 ' Files are deleted first because a non-recursive Directory.Delete fails on a
                 ' folder that is not empty. A subfolder makes it fail, and that error is dropped.
-                For Each foldername1 In Directory.GetFiles(My.Application.Info.DirectoryPath & "\Log\" & foldeName)
+                For Each foldername1 In Directory.GetFiles(My.Application.Info.DirectoryPath & "\log\" & foldeName)
                     File.Delete(foldername1)
                 Next
-                Directory.Delete(My.Application.Info.DirectoryPath & "\Log\" & foldeName)
+                Directory.Delete(My.Application.Info.DirectoryPath & "\log\" & foldeName)
             End If
 
         Catch ex As Exception
@@ -1462,7 +1472,8 @@ Public Class WinService
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-
+        ' The log writers need the log folder and today's folder in it.
+        checkDirectory()
         WriteVersion("process started  ver 93.0528.00")
         WriteLogs("process started  ver 93.0528.00", "General")
         ' The value holds the version and the program folder, separated by "|".
