@@ -211,12 +211,11 @@ BEGIN
   SELECT r.Value INTO Direction FROM vwReading r
   WHERE r.Src = Src AND r.WMOCode = Wmo AND r.SensorAliasName = 'Wind Direction' AND DATE(r.T) = DATE(Dt)
   GROUP BY r.Value ORDER BY COUNT(*) DESC, r.Value LIMIT 1;
-  IF Direction IS NOT NULL THEN
-    SELECT AVG(s.Value) AS windSpeed, Direction AS windDirection
-    FROM vwReading s WHERE s.Src = Src AND s.WMOCode = Wmo AND s.SensorAliasName = 'Wind Speed'
-      AND s.T IN (SELECT d.T FROM vwReading d WHERE d.Src = Src AND d.WMOCode = Wmo
-                  AND d.SensorAliasName = 'Wind Direction' AND d.Value = Direction AND DATE(d.T) = DATE(Dt));
-  END IF;
+  SELECT AVG(s.Value) AS windSpeed, Direction AS windDirection
+  FROM vwReading s WHERE s.Src = Src AND s.WMOCode = Wmo AND s.SensorAliasName = 'Wind Speed'
+    AND s.T IN (SELECT d.T FROM vwReading d WHERE d.Src = Src AND d.WMOCode = Wmo
+                AND d.SensorAliasName = 'Wind Direction' AND d.Value = Direction AND DATE(d.T) = DATE(Dt))
+  HAVING Direction IS NOT NULL;
 END //
 
 -- The day's highest speed, and the direction read at the earliest time of that speed
@@ -228,12 +227,10 @@ BEGIN
   SELECT r.Value, r.T INTO Speed, SpeedTime FROM vwReading r
   WHERE r.Src = Src AND r.WMOCode = Wmo AND r.SensorAliasName = 'Wind Speed' AND DATE(r.T) = DATE(Dt)
   ORDER BY r.Value DESC, r.T LIMIT 1;
-  IF Speed IS NOT NULL THEN
-    SELECT 'Wind Speed' AS SensorAliasName, Speed AS Value
-    UNION ALL
-    (SELECT r.SensorAliasName, r.Value FROM vwReading r WHERE r.Src = Src AND r.WMOCode = Wmo
-       AND r.SensorAliasName = 'Wind Direction' AND r.T = SpeedTime LIMIT 1);
-  END IF;
+  SELECT 'Wind Speed' AS SensorAliasName, Speed AS Value FROM DUAL WHERE Speed IS NOT NULL
+  UNION ALL
+  (SELECT r.SensorAliasName, r.Value FROM vwReading r WHERE r.Src = Src AND r.WMOCode = Wmo
+     AND r.SensorAliasName = 'Wind Direction' AND r.T = SpeedTime LIMIT 1);
 END //
 
 DROP PROCEDURE IF EXISTS pValuesAtHours //
