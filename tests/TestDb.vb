@@ -51,7 +51,10 @@ Public Module TestDb
         Settings.GenerateFromSampling = False
         Reg(ConfigKey).SetValue("ICSDBConnectionString", Connection())
         Reg(ReportKey).SetValue("status", "FALSE")
-        Return New WinService()
+        Dim svc As New WinService()
+        If Directory.Exists(Path.Combine(svc.AppAdd, "log")) Then Directory.Delete(Path.Combine(svc.AppAdd, "log"), True)
+        svc.checkDirectory()
+        Return svc
     End Function
 
     ''' <summary>stubs/start's connection string, with another password when one is given.</summary>
@@ -60,11 +63,10 @@ Public Module TestDb
             ";Initial Catalog=ICSDB;User ID=ics;Password=" & password
     End Function
 
-    ''' <summary>One pass of the main cycle, started by its own timer.</summary>
+    ''' <summary>One pass of the main cycle: its timer's handler, with a timer that waits an hour.</summary>
     Public Sub RunCycle(svc As WinService)
-        svc.tmrTRTWMO = New Timers.Timer(10)
-        svc.tmrTRTWMO.Enabled = True
-        WaitFor(Function() svc.tmrTRTWMO.Interval = 600000, 300)
+        svc.tmrTRTWMO = New Timers.Timer(3600000)
+        GetType(WinService).GetMethod("tmrTRTWMO_Tick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(svc, {Nothing, Nothing})
         svc.tmrTRTWMO.Enabled = False
     End Sub
 
