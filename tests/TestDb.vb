@@ -59,9 +59,11 @@ Public Module TestDb
 
     ''' <summary>stubs/start's connection string, with another password when one is given.</summary>
     Public Function Connection(Optional password As String = "ics-Pass1") As String
-        Return "Data Source=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330") &
-            ";Initial Catalog=ICSDB;User ID=ics;Password=" & password
+        Return "Data Source=" & Server & ";Initial Catalog=ICSDB;User ID=ics;Password=" & password
     End Function
+
+    ''' <summary>The stand-in's address, as stubs/start set it.</summary>
+    Public ReadOnly Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTUB_PORT"), "14330")
 
     ''' <summary>One pass of the main cycle: its timer's handler, with a timer that waits an hour.</summary>
     Public Sub RunCycle(svc As WinService)
