@@ -1,18 +1,16 @@
 -- ICSDB for MariaDB: the tables and the stored procedures that clsDataBase calls.
 -- Each procedure takes its caller's parameters (names without '@') and returns the columns its
--- caller reads. Loading this file again drops and re-creates everything.
+-- caller reads. Loading this file again keeps the tables and their rows, and drops and re-creates
+-- the view and the procedures.
 
-DROP TABLE IF EXISTS tblDaily, tblFRC, tblSampling, tbljoinSensorType_loggerModule, tblStation, tblUser, tblGroup;
-DROP VIEW IF EXISTS vwReading;
-
-CREATE TABLE tblGroup (
+CREATE TABLE IF NOT EXISTS tblGroup (
   GroupID INT AUTO_INCREMENT PRIMARY KEY,
   GroupName VARCHAR(100),
   GroupWelcomeMessage VARCHAR(500),
   GroupRights VARCHAR(500)
 );
 
-CREATE TABLE tblUser (
+CREATE TABLE IF NOT EXISTS tblUser (
   UserID INT AUTO_INCREMENT PRIMARY KEY,
   UserName VARCHAR(100),
   UserPassword VARCHAR(100),
@@ -24,19 +22,19 @@ CREATE TABLE tblUser (
   FK_GroupID INT
 );
 
-CREATE TABLE tblStation (
+CREATE TABLE IF NOT EXISTS tblStation (
   WMOCode VARCHAR(20) PRIMARY KEY,
   StationName VARCHAR(100),
   GPSLongitude DOUBLE,
   GPSLatitude DOUBLE
 );
 
-CREATE TABLE tbljoinSensorType_loggerModule (
+CREATE TABLE IF NOT EXISTS tbljoinSensorType_loggerModule (
   WMOCode VARCHAR(20),
   AliasName VARCHAR(100)
 );
 
-CREATE TABLE tblSampling (
+CREATE TABLE IF NOT EXISTS tblSampling (
   WMOCode VARCHAR(20),
   SensorAliasName VARCHAR(100),
   Value DOUBLE,
@@ -44,7 +42,7 @@ CREATE TABLE tblSampling (
   KEY (WMOCode, SampleDateTime)
 );
 
-CREATE TABLE tblFRC (
+CREATE TABLE IF NOT EXISTS tblFRC (
   WMOCode VARCHAR(20),
   SensorAliasName VARCHAR(100),
   Value DOUBLE,
@@ -52,7 +50,7 @@ CREATE TABLE tblFRC (
   KEY (WMOCode, FRCDateTime)
 );
 
-CREATE TABLE tblDaily (
+CREATE TABLE IF NOT EXISTS tblDaily (
   WMOCode VARCHAR(20),
   DateTimeMilady DATETIME,
   ISComplete BOOLEAN,
@@ -74,7 +72,7 @@ CREATE TABLE tblDaily (
 
 -- Both reading tables as one, so that the tblSampling (S) and tblFRC (F) forms of a procedure
 -- share one body.
-CREATE VIEW vwReading AS
+CREATE OR REPLACE VIEW vwReading AS
   SELECT 'S' AS Src, WMOCode, SensorAliasName, Value, SampleDateTime AS T FROM tblSampling
   UNION ALL
   SELECT 'F', WMOCode, SensorAliasName, Value, FRCDateTime FROM tblFRC;
