@@ -28,7 +28,7 @@ Public Class CycleTests
     <Fact>
     Public Sub OtherTypeProcessesOnlyTheRegistryStation()
         Dim svc As WinService = NewService()
-        Settings.Type = "Client"
+        Settings("Type") = "Client"
         Reg(ConfigKey).SetValue("WMOCode", "S2")
         For Each wmo In {"S1", "S2"}
             Query("INSERT INTO tblStation VALUES (@p0, 'x', 51.4, 35.7)", wmo)
@@ -43,9 +43,9 @@ Public Class CycleTests
     <Fact>
     Public Sub GenerateFromSamplingRebuildsSampleStartToSampleEnd()
         Dim svc As WinService = NewService()
-        Settings.GenerateFromSampling = True
-        Settings.SampleStart = Format(Today.AddDays(-2), "yyyy/MM/dd")
-        Settings.SampleEND = Format(Today, "yyyy/MM/dd")
+        Settings("GenerateFromSampling") = True
+        Settings("SampleStart") = Format(Today.AddDays(-2), "yyyy/MM/dd")
+        Settings("SampleEND") = Format(Today, "yyyy/MM/dd")
         Reg(ReportKey).SetValue("ISSampling", "TRUE")
         Query("INSERT INTO tblStation VALUES ('S1', 'One', 51.4, 35.7)")
         For d = 0 To 3

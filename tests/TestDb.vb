@@ -47,8 +47,8 @@ Public Module TestDb
         For Each t In {"tblDaily", "tblFRC", "tblSampling", "tbljoinSensorType_loggerModule", "tblStation", "tblUser", "tblGroup"}
             Query("DELETE FROM " & t)
         Next
-        Settings.Type = "Server"
-        Settings.GenerateFromSampling = False
+        Settings("Type") = "Server"
+        Settings("GenerateFromSampling") = False
         Reg(ConfigKey).SetValue("ICSDBConnectionString", Connection())
         Reg(ReportKey).SetValue("status", "FALSE")
         Dim svc As New WinService()

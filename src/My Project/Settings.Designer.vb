@@ -15,50 +15,38 @@ Namespace My
         End Property
 
         ''' <summary>"Server": every station of the database; any other value: Config\WMOCode only.</summary>
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("Server")>
-        Public Property Type() As String
+        Public ReadOnly Property Type() As String
             Get
                 Return CType(Me("Type"), String)
             End Get
-            Set(ByVal value As String)
-                Me("Type") = value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("False")>
-        Public Property GenerateFromSampling() As Boolean
+        Public ReadOnly Property GenerateFromSampling() As Boolean
             Get
                 Return CType(Me("GenerateFromSampling"), Boolean)
             End Get
-            Set(ByVal value As Boolean)
-                Me("GenerateFromSampling") = value
-            End Set
         End Property
 
         ''' <summary>First day ("yyyy/MM/dd") rebuilt from tblSampling.</summary>
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("2000/01/01")>
-        Public Property SampleStart() As String
+        Public ReadOnly Property SampleStart() As String
             Get
                 Return CType(Me("SampleStart"), String)
             End Get
-            Set(ByVal value As String)
-                Me("SampleStart") = value
-            End Set
         End Property
 
         ''' <summary>Last day ("yyyy/MM/dd") rebuilt from tblSampling.</summary>
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("2000/01/01")>
-        Public Property SampleEND() As String
+        Public ReadOnly Property SampleEND() As String
             Get
                 Return CType(Me("SampleEND"), String)
             End Get
-            Set(ByVal value As String)
-                Me("SampleEND") = value
-            End Set
         End Property
     End Class
 
