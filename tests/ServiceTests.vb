@@ -3,6 +3,8 @@ Public Class ServiceTests
     <Fact>
     Public Sub OnStartRecordsTheVersionAndArmsTheStartTimer()
         Dim svc As WinService = NewService()
+        ' A first start: no log folder yet
+        Directory.Delete(Path.Combine(svc.AppAdd, "log"), True)
         Start(svc)
         svc.tmrstartOperation.Enabled = False
         Assert.Contains("process started  ver 93.0528.00", File.ReadAllText(Path.Combine(svc.AppAdd, "log", "ver.txt")))
