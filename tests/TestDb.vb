@@ -1,7 +1,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 ''' <summary>
 ''' What the tests share: ICSDB in MariaDB as stubs/start made it, the registry keys the service
-''' reads, the service's settings, and a way to run the service's main cycle through its timer.
+''' reads, the service's settings, and a way to run one pass of the service's main cycle.
 ''' </summary>
 Public Module TestDb
     Public Const MariaDb As String = "Server=localhost;User ID=ics;Password=ics-Pass1;Database=ICSDB"
