@@ -1174,7 +1174,7 @@ Public Class WinService
         Try
             Dim regKey As Microsoft.Win32.RegistryKey
             regKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\SYSAVEL\DailyReport")
-            GETISSampling = CInt(regKey.GetValue("ISSampling", "False"))
+            GETISSampling = regKey.GetValue("ISSampling", "False")
         Catch ex As Exception
             GETISSampling = "FALSE"
         End Try
@@ -1294,7 +1294,7 @@ Public Class WinService
                     WriteLogs(minDateInDatabase.ToString, tblWMOCode(index))
                     ' The date 2000/01/01 is treated as "no complete day stored yet".
                     If (strLastDateinDatabase = "2000/01/01") Then
-                        If minDateInDatabase.Date = Date.Now.AddDays(-1) Then
+                        If minDateInDatabase.Date = Date.Now.AddDays(-1).Date Then
                             WriteLogs(" first date do not have complete date time report. ", tblWMOCode(index))
 
                         ElseIf minDateInDatabase = "2000/01/01 00:00:00" Then

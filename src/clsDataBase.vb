@@ -49,6 +49,8 @@ Public Class clsDataBase
                 UserName = CMD.ExecuteScalar
             Catch ex As Exception
                 Return False
+            Finally
+                cn.Close()
             End Try
 
 
@@ -123,7 +125,11 @@ Public Class clsDataBase
         CMD.Parameters.AddWithValue("@Userport", tblUser.Rows(0).Item("Userport"))
         CMD.Parameters.AddWithValue("@GroupID", tblUser.Rows(0).Item("FK_GroupID"))
 
-        Return CMD.ExecuteScalar()
+        Try
+            Return CMD.ExecuteScalar()
+        Finally
+            CN.Close()
+        End Try
 
     End Function
     Public Sub UpdateIntotblUser(ByVal tblUser As DataTable)
@@ -306,6 +312,7 @@ Public Class clsDataBase
         CMD.Parameters.AddWithValue("@UserName", UserName)
         DA.Fill(ds, "tbluser")
         tblUser = ds.Tables("tbluser")
+        Return True
 
     End Function
     ''' <summary>
@@ -344,7 +351,7 @@ Public Class clsDataBase
     End Function
     ''' <summary>
     ''' Status is True only when Open succeeds with the connection string from GetRegKey. The
-    ''' connection opened here is not closed by this method.
+    ''' connection is closed again once it has opened.
     ''' </summary>
     Public Sub Connection_Open(ByRef Status As Boolean)
         Status = False
@@ -353,6 +360,7 @@ Public Class clsDataBase
         Try
             cn.Open()
             Status = True
+            cn.Close()
         Catch ex As Exception
 
         End Try
@@ -462,6 +470,8 @@ Public Class clsDataBase
             dt = CDate("2000/01/01 00:00")
             WriteSLogs("usp_GetLastSampleDateTimebyWMOCode" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -493,6 +503,8 @@ Public Class clsDataBase
             dt = CDate("2000/01/01 00:00")
             WriteSLogs("usp_GetLastSampleDateTimebyWMOCode" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -524,6 +536,8 @@ Public Class clsDataBase
             dt = CDate("2000/01/01 00:00")
             WriteSLogs("GetlastDateThatIsCompleteIntblDaily" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -561,6 +575,8 @@ Public Class clsDataBase
             IsDateExist = False
             WriteSLogs("GetlastDateThatIsCompleteIntblDaily" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
         WriteSLogs("IsDateExist" & IsDateExist)
@@ -639,6 +655,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("InsertINtotblDaily" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -704,6 +722,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDaily" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -730,6 +750,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateSurface" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -754,6 +776,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateRain" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -778,6 +802,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateEvaporation" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -802,6 +828,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("Update_tblDailyUpdateEvaporation" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -841,6 +869,8 @@ Public Class clsDataBase
             RainSum = 99999
             WriteSLogs("GetRainSum" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -849,8 +879,8 @@ Public Class clsDataBase
     ''' in.
     ''' </summary>
     Public Sub GetDailyAggregateparameter(ByRef tblSensorValue As DataTable, ByVal Dt As Date, ByVal WmoCode As String)
+        Dim cn As New SqlConnection
         Try
-            Dim cn As New SqlConnection
             Dim cmd As New SqlCommand
             Dim da As New SqlDataAdapter()
             Dim ds As New DataSet
@@ -881,6 +911,8 @@ Public Class clsDataBase
         Catch ex As Exception
 
             WriteSLogs("GetDailyAggregateparameter" & ex.Message)
+        Finally
+            cn.Close()
         End Try
     End Sub
     ''' <summary>
@@ -906,6 +938,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("DeletfromtblDaily " & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
     End Sub
     ''' <summary>
@@ -930,6 +964,8 @@ Public Class clsDataBase
         Catch ex As Exception
             WriteSLogs("deletfromtblFrc " & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
     End Sub
     ''' <summary>
@@ -979,6 +1015,8 @@ Public Class clsDataBase
             WriteSLogs("GetFirtdataTimeInDatabase" & ex.Message)
             WriteSLogs("frc 4")
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -1028,6 +1066,8 @@ Public Class clsDataBase
             SunShine = 99999
             WriteSLogs("GetSunShine" & ex.Message)
 
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -1086,7 +1126,8 @@ Public Class clsDataBase
                     Try
 
 
-                        Dim B1 As Double = 0.9863013698630136 * (todayDayofyear - 81)
+                        ' The day angle, in radians, as the trigonometric functions take it.
+                        Dim B1 As Double = 0.9863013698630136 * (todayDayofyear - 81) * Math.PI / 180
                         Dim Declxx As Double = 23.45 * Math.Sin((B1))
 
                         ' Minutes since midnight are turned into hours and the GMT value is added.
@@ -1104,8 +1145,11 @@ Public Class clsDataBase
                         ' Hrangle is 15 times the hours away from 12. For example, LST1 13.0 gives
                         ' 15 and LST1 11.0 gives -15.
                         Dim Hrangle As Double = 15 * (LST1 - 12)
-                        Dim SunAlt As Double = (Math.Sin((Math.Sin(Declxx) * Math.Sin(Latitude)) + (Math.Cos(Declxx) * Math.Cos(Latitude) * Math.Cos(Hrangle))))
-                        Dim sunshine As Double = (Math.Round(((RadiationValue - DiffusedValue)) / SunAlt, 2))
+                        ' The sun's altitude, in radians, from the declination, latitude and hour
+                        ' angle, each in degrees.
+                        Dim Rad As Double = Math.PI / 180
+                        Dim SunAlt As Double = (Math.Asin((Math.Sin(Declxx * Rad) * Math.Sin(Latitude * Rad)) + (Math.Cos(Declxx * Rad) * Math.Cos(Latitude * Rad) * Math.Cos(Hrangle * Rad))))
+                        Dim sunshine As Double = (Math.Round(((RadiationValue - DiffusedValue)) / Math.Sin(SunAlt), 2))
                         ' Only rows whose computed value is above 120 add cmbloggerlogs to Hour.
                         ' Rows at or below 120 add nothing.
                         If sunshine > 120 Then
@@ -1258,6 +1302,8 @@ Public Class clsDataBase
         Catch ex As Exception
             Min = 99999
             WriteSLogs("GetMintemp" & ex.Message)
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -1303,6 +1349,8 @@ Public Class clsDataBase
         Catch ex As Exception
             max = 99999
             WriteSLogs("GetMaxtemp" & ex.Message)
+        Finally
+            cn.Close()
         End Try
 
     End Sub
@@ -1360,6 +1408,8 @@ Public Class clsDataBase
             Catch ex As Exception
                 Evaporation = 99999
 
+            Finally
+                cn.Close()
             End Try
 
 
@@ -1529,6 +1579,8 @@ Public Class clsDataBase
         Catch ex As Exception
 
             WriteSLogs("GetWindPrevelling  error" & ex.Message)
+        Finally
+            cn.Close()
         End Try
 
 
@@ -1569,6 +1621,7 @@ Public Class clsDataBase
             cmd.Parameters.AddWithValue("@DateTime", Format(dt, "yyyy/MM/dd"))
             da.SelectCommand = cmd
             da.Fill(ds, "tblSensorValue")
+            cn.Close()
 
             If ds.Tables("tblSensorValue").Rows.Count > 0 Then
                 For i As Integer = 0 To ds.Tables("tblSensorValue").Rows.Count - 1
@@ -1745,6 +1798,8 @@ Public Class clsDataBase
             Catch ex As Exception
 
                 WriteSLogs("GetWindspeedMaxAndDirection  error" & ex.Message)
+            Finally
+                cn.Close()
             End Try
         End If
         ' Converts the "no row" mark into the shared missing-value mark 99999. This runs on every
@@ -1763,8 +1818,8 @@ Public Class clsDataBase
     ''' reference.
     ''' </summary>
     Public Sub GetSensorValueByDateatSpesialHours(ByVal dt As Date, ByRef tblValues As DataTable, ByVal wmocode As String)
+        Dim cn As New SqlConnection()
         Try
-            Dim cn As New SqlConnection()
             Dim cmd As New SqlCommand
             Dim da As New SqlDataAdapter()
             Dim ds As New DataSet()
@@ -1797,6 +1852,8 @@ Public Class clsDataBase
         Catch ex As Exception
 
             WriteSLogs("GetSensorValueByDateatSpesialHours" & ex.Message)
+        Finally
+            cn.Close()
         End Try
     End Sub
 

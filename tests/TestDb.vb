@@ -57,9 +57,12 @@ Public Module TestDb
         Return svc
     End Function
 
-    ''' <summary>stubs/start's connection string, with another password when one is given.</summary>
+    ''' <summary>
+    ''' stubs/start's connection string, with another password when one is given, and a pool of one
+    ''' connection: a call that leaves its connection open makes the next call fail.
+    ''' </summary>
     Public Function Connection(Optional password As String = "ics-Pass1") As String
-        Return "Data Source=" & Server & ";Initial Catalog=ICSDB;User ID=ics;Password=" & password
+        Return "Data Source=" & Server & ";Initial Catalog=ICSDB;User ID=ics;Password=" & password & ";Max Pool Size=1;Connect Timeout=2"
     End Function
 
     ''' <summary>The stand-in's address, as stubs/start set it.</summary>
