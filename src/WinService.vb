@@ -952,8 +952,8 @@ Public Class WinService
                 WriteLogs("1 parameter.WindDirection_Max" & parameter.WindDirection_Max, WMOCode)
                 ' This rounds to the nearest 10 degrees using Math.Round's round-half-to-even
                 ' rule. For example, 247 gives 24.7, then 25, then 250, while 245 gives 24.5, then
-                ' 24, then 240.
-                parameter.WindDirection_Max = Math.Round(parameter.WindDirection_Max / 10, 0) * 10
+                ' 24, then 240. The missing-value mark 99999 is kept as it is.
+                If parameter.WindDirection_Max <> 99999 Then parameter.WindDirection_Max = Math.Round(parameter.WindDirection_Max / 10, 0) * 10
                 WriteLogs("2 parameter.WindDirection_Max" & parameter.WindDirection_Max, WMOCode)
                 parameter.WindDirection_Max = Math.Round(parameter.WindDirection_Max)
                 ' Prevailing speed is rounded to a whole number, also half-to-even: 2.5 becomes 2.

@@ -50,6 +50,8 @@ Public Class ReportTests
         Assert.Equal(4, rows.Rows.Count)
         Assert.Equal({16.0, 3.0, 2.0, 3.0, 4.0, 8.0},
                      {"AirTemperatureMax", "RainSum", "SunShine", "Evaporation", "SurfaceTempMin", "SurfaceTempMax"}.Select(Function(c) CDbl(rows.Rows(0)(c))))
+        ' No wind readings: the direction keeps the missing-value mark
+        Assert.Equal(99999.0, CDbl(rows.Rows(0)("WDMax")))
     End Sub
 
     <Fact>
