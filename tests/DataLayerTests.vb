@@ -88,7 +88,7 @@ Public Class DataLayerTests
         Next
         Assert.Equal(0.5, db.SUNSHINE1("S1"))
         ' At the pole the sun's altitude is the declination: of 1% above and 1% below 120 times its
-        ' sine, only the first is above 120
+        ' sine, only the first is above 120 (neither on day 81, when the sine is 0)
         Query("UPDATE tblStation SET GPSLatitude = 90")
         Query("DELETE FROM tblFRC")
         Dim sine As Double = Math.Sin(23.45 * Math.Sin((Now.DayOfYear - 81) * 2 * Math.PI / 365) * Math.PI / 180)
@@ -97,7 +97,7 @@ Public Class DataLayerTests
             Reading("tblFRC", "S1", "Diffuse Radiation", 0, t)
             t = t.AddSeconds(1)
         Next
-        Assert.Equal(0.5, db.SUNSHINE1("S1"))
+        Assert.Equal(If(sine = 0, 0.0, 0.5), db.SUNSHINE1("S1"))
     End Sub
 
     <Fact>
