@@ -124,7 +124,7 @@ Public Class WinService
                         End Try
                     Next i
                     Dim totalradiation As Double = 0
-                    Dim resualt As Long = 0
+                    Dim stepSeconds As Long = 0
                     ' With a single row nothing is assigned, so the function returns 0 rather than
                     ' 99999.
                     If dtsampling.Length <= 1 Then
@@ -133,8 +133,8 @@ Public Class WinService
                             For i = 0 To dtsampling.Count - 1
                                 ' Each step multiplies the seconds between two samples by the
                                 ' value at the later sample.
-                                resualt = DateDiff(DateInterval.Second, dtsampling(i), dtsampling(i + 1))
-                                totalradiation = totalradiation + resualt * RadiationValue(i + 1)
+                                stepSeconds = DateDiff(DateInterval.Second, dtsampling(i), dtsampling(i + 1))
+                                totalradiation = totalradiation + stepSeconds * RadiationValue(i + 1)
                             Next i
                         Catch ex As Exception
 

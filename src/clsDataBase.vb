@@ -1128,7 +1128,7 @@ Public Class clsDataBase
 
                         ' The day angle, in radians, as the trigonometric functions take it.
                         Dim B1 As Double = 0.9863013698630136 * (todayDayofyear - 81) * Math.PI / 180
-                        Dim Declxx As Double = 23.45 * Math.Sin((B1))
+                        Dim Declination As Double = 23.45 * Math.Sin(B1)
 
                         ' Minutes since midnight are turned into hours and the GMT value is added.
                         ' For example, at 09:30 with GMT "3.5": 570 / 60 + 3.5 = 13.0.
@@ -1148,8 +1148,8 @@ Public Class clsDataBase
                         ' The sun's altitude, in radians, from the declination, latitude and hour
                         ' angle, each in degrees.
                         Dim Rad As Double = Math.PI / 180
-                        Dim SunAlt As Double = (Math.Asin((Math.Sin(Declxx * Rad) * Math.Sin(Latitude * Rad)) + (Math.Cos(Declxx * Rad) * Math.Cos(Latitude * Rad) * Math.Cos(Hrangle * Rad))))
-                        Dim sunshine As Double = (Math.Round(((RadiationValue - DiffusedValue)) / Math.Sin(SunAlt), 2))
+                        Dim SunAlt As Double = Math.Asin(Math.Sin(Declination * Rad) * Math.Sin(Latitude * Rad) + Math.Cos(Declination * Rad) * Math.Cos(Latitude * Rad) * Math.Cos(Hrangle * Rad))
+                        Dim sunshine As Double = Math.Round((RadiationValue - DiffusedValue) / Math.Sin(SunAlt), 2)
                         ' Only rows whose computed value is above 120 add cmbloggerlogs to Hour.
                         ' Rows at or below 120 add nothing.
                         If sunshine > 120 Then
@@ -1356,16 +1356,16 @@ Public Class clsDataBase
     End Sub
 
     Public Sub GetEvaporation(ByRef Evaporation As Single, ByVal dt As String, ByVal WmoCode As String)
-        Dim isewewasheaporationsensorexist As Boolean
+        Dim isWaterLevelSensorExist As Boolean
 
         ' Stations with a "Water Level" sensor get evaporation worked out from two level readings.
         ' All other stations take it straight from a stored procedure.
-        isewewasheaporationsensorexist = IsExistSensor("Water Level", WmoCode)
+        isWaterLevelSensorExist = IsExistSensor("Water Level", WmoCode)
 
         ' Preset to 99999 so that any path below that does not assign a value still leaves the
         ' missing-value mark.
         Evaporation = 99999
-        If isewewasheaporationsensorexist = False Then
+        If isWaterLevelSensorExist = False Then
 
 
             Dim cn As New SqlConnection
