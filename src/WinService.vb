@@ -366,31 +366,31 @@ Public Class WinService
                 Try
                     Dim tblValus As DataTable
                     tblValus = New DataTable
-                    Dim c As Integer
-                    Dim a As Integer
-                    a = 0
-                    c = 0
+                    Dim keptMinute As Integer
+                    Dim keptHour As Integer
+                    keptHour = 0
+                    keptMinute = 0
 
                     db.GetSensorValueByDateatSpesialHours(CDate(parameter.dt), tblValus, WMOCode)
                     ' At least two rows are needed; a single row is ignored.
                     If tblValus.Rows.Count - 1 > 0 Then
 
-                        ' a and c hold the hour and minute of the first row seen for the current
-                        ' hour. Later rows of that hour with another minute are skipped, so only
-                        ' one minute per hour is used.
-                        a = tblValus.Rows(0).Item("ValueTime")
-                        c = tblValus.Rows(0).Item("MinuteTime")
+                        ' keptHour and keptMinute hold the hour and minute of the first row seen for
+                        ' the current hour. Later rows of that hour with another minute are skipped,
+                        ' so only one minute per hour is used.
+                        keptHour = tblValus.Rows(0).Item("ValueTime")
+                        keptMinute = tblValus.Rows(0).Item("MinuteTime")
                         For i = 0 To tblValus.Rows.Count - 1
-                            Do While a = CInt(tblValus.Rows(i).Item("ValueTime")) And c <> CInt(tblValus.Rows(i).Item("MinuteTime"))
+                            Do While keptHour = CInt(tblValus.Rows(i).Item("ValueTime")) And keptMinute <> CInt(tblValus.Rows(i).Item("MinuteTime"))
                                 System.Windows.Forms.Application.DoEvents()
                                 i = i + 1
                             Loop
                             ' When the hour changes, that row's minute becomes the one kept for
                             ' the new hour. Rows of one hour must be adjacent; a later block of an
                             ' already-seen hour gets its own first minute.
-                            If a <> CInt(tblValus.Rows(i).Item("ValueTime")) Then
-                                a = tblValus.Rows(i).Item("ValueTime")
-                                c = tblValus.Rows(i).Item("MinuteTime")
+                            If keptHour <> CInt(tblValus.Rows(i).Item("ValueTime")) Then
+                                keptHour = tblValus.Rows(i).Item("ValueTime")
+                                keptMinute = tblValus.Rows(i).Item("MinuteTime")
                             End If
                             WriteLogs(" tblValus.Rows(i).Item(""Time"").ToString " & tblValus.Rows(i).Item("ValueTime").ToString, WMOCode)
                             WriteLogs(" tblValus.Rows(i).Item(""SensorAliasName"").ToString " & tblValus.Rows(i).Item("SensorAliasName").ToString, WMOCode)
@@ -493,129 +493,129 @@ Public Class WinService
 
                     End If
 
-                    Dim o As DataTable
-                    o = New DataTable
+                    Dim tblDaily As DataTable
+                    tblDaily = New DataTable
                     ' Columns added by name only are of type String, so each figure is stored in
                     ' its text form, including 99999 placeholders.
-                    o.Columns.Add("DateTimeMilady")
-                    o.Columns.Add("AirTemperatureMax")
-                    o.Columns.Add("AirTemperatureMin")
-                    o.Columns.Add("AirTemperatureAvg")
-                    o.Columns.Add("HumidityMin")
-                    o.Columns.Add("HumidityMax")
-                    o.Columns.Add("RainSum")
-                    o.Columns.Add("SunShine")
-                    o.Columns.Add("Evaporation")
-                    o.Columns.Add("WSMax")
-                    o.Columns.Add("WDMax")
-                    o.Columns.Add("SurfaceTempMin")
-                    o.Columns.Add("SurfaceTempMax")
-                    o.Columns.Add("QFFAvg")
-                    o.Columns.Add("HumidityAvg")
-                    o.Columns.Add("Humidity03")
-                    o.Columns.Add("Humidity09")
-                    o.Columns.Add("Humidity15")
-                    o.Columns.Add("Temperature03")
-                    o.Columns.Add("Temperature09")
-                    o.Columns.Add("Temperature15")
-                    o.Columns.Add("AirPressure03")
-                    o.Columns.Add("AirPressure09")
-                    o.Columns.Add("AirPressure15")
-                    o.Columns.Add("QFF03")
-                    o.Columns.Add("QFF09")
-                    o.Columns.Add("QFF15")
-                    o.Columns.Add("IScomplete")
-                    o.Columns.Add("WMOCode")
+                    tblDaily.Columns.Add("DateTimeMilady")
+                    tblDaily.Columns.Add("AirTemperatureMax")
+                    tblDaily.Columns.Add("AirTemperatureMin")
+                    tblDaily.Columns.Add("AirTemperatureAvg")
+                    tblDaily.Columns.Add("HumidityMin")
+                    tblDaily.Columns.Add("HumidityMax")
+                    tblDaily.Columns.Add("RainSum")
+                    tblDaily.Columns.Add("SunShine")
+                    tblDaily.Columns.Add("Evaporation")
+                    tblDaily.Columns.Add("WSMax")
+                    tblDaily.Columns.Add("WDMax")
+                    tblDaily.Columns.Add("SurfaceTempMin")
+                    tblDaily.Columns.Add("SurfaceTempMax")
+                    tblDaily.Columns.Add("QFFAvg")
+                    tblDaily.Columns.Add("HumidityAvg")
+                    tblDaily.Columns.Add("Humidity03")
+                    tblDaily.Columns.Add("Humidity09")
+                    tblDaily.Columns.Add("Humidity15")
+                    tblDaily.Columns.Add("Temperature03")
+                    tblDaily.Columns.Add("Temperature09")
+                    tblDaily.Columns.Add("Temperature15")
+                    tblDaily.Columns.Add("AirPressure03")
+                    tblDaily.Columns.Add("AirPressure09")
+                    tblDaily.Columns.Add("AirPressure15")
+                    tblDaily.Columns.Add("QFF03")
+                    tblDaily.Columns.Add("QFF09")
+                    tblDaily.Columns.Add("QFF15")
+                    tblDaily.Columns.Add("IScomplete")
+                    tblDaily.Columns.Add("WMOCode")
 
-                    o.Columns.Add("WetTemp03")
-                    o.Columns.Add("WetTemp09")
-                    o.Columns.Add("WetTemp15")
-                    o.Columns.Add("DEWPOINT03")
-                    o.Columns.Add("DEWPOINT09")
-                    o.Columns.Add("DEWPOINT15")
+                    tblDaily.Columns.Add("WetTemp03")
+                    tblDaily.Columns.Add("WetTemp09")
+                    tblDaily.Columns.Add("WetTemp15")
+                    tblDaily.Columns.Add("DEWPOINT03")
+                    tblDaily.Columns.Add("DEWPOINT09")
+                    tblDaily.Columns.Add("DEWPOINT15")
 
-                    o.Columns.Add("SoilTemp5")
-                    o.Columns.Add("SoilTemp10")
-                    o.Columns.Add("SoilTemp20")
-                    o.Columns.Add("SoilTemp50")
-                    o.Columns.Add("SoilTemp100")
-                    o.Columns.Add("AirPressureAvg")
-                    o.Columns.Add("SoilTemp30")
-                    o.Columns.Add("WetTempAvg")
-                    o.Columns.Add("DEWPOINTAvg")
-                    o.Columns.Add("Radiation")
-                    o.Columns.Add("WaperPressure")
-                    o.Columns.Add("WDPrevailing")
-                    o.Columns.Add("WSPrevailing")
-                    o.Columns.Add("LastUpdateTime")
+                    tblDaily.Columns.Add("SoilTemp5")
+                    tblDaily.Columns.Add("SoilTemp10")
+                    tblDaily.Columns.Add("SoilTemp20")
+                    tblDaily.Columns.Add("SoilTemp50")
+                    tblDaily.Columns.Add("SoilTemp100")
+                    tblDaily.Columns.Add("AirPressureAvg")
+                    tblDaily.Columns.Add("SoilTemp30")
+                    tblDaily.Columns.Add("WetTempAvg")
+                    tblDaily.Columns.Add("DEWPOINTAvg")
+                    tblDaily.Columns.Add("Radiation")
+                    tblDaily.Columns.Add("WaperPressure")
+                    tblDaily.Columns.Add("WDPrevailing")
+                    tblDaily.Columns.Add("WSPrevailing")
+                    tblDaily.Columns.Add("LastUpdateTime")
 
                     ' The table always holds exactly one row: the record for this day and station.
-                    o.Rows.Add()
-                    o.Rows(0).Item("DateTimeMilady") = parameter.dt
-                    o.Rows(0).Item("AirTemperatureMax") = parameter.Temp_Max
-                    o.Rows(0).Item("AirTemperatureMin") = parameter.Temp_Min
-                    o.Rows(0).Item("AirTemperatureAvg") = parameter.Temp_avg
-                    o.Rows(0).Item("HumidityMin") = parameter.Humidity_Min
-                    o.Rows(0).Item("HumidityMax") = parameter.Humidity_Max
-                    o.Rows(0).Item("RainSum") = parameter.Rain_Sum
-                    o.Rows(0).Item("SunShine") = parameter.SunShine
+                    tblDaily.Rows.Add()
+                    tblDaily.Rows(0).Item("DateTimeMilady") = parameter.dt
+                    tblDaily.Rows(0).Item("AirTemperatureMax") = parameter.Temp_Max
+                    tblDaily.Rows(0).Item("AirTemperatureMin") = parameter.Temp_Min
+                    tblDaily.Rows(0).Item("AirTemperatureAvg") = parameter.Temp_avg
+                    tblDaily.Rows(0).Item("HumidityMin") = parameter.Humidity_Min
+                    tblDaily.Rows(0).Item("HumidityMax") = parameter.Humidity_Max
+                    tblDaily.Rows(0).Item("RainSum") = parameter.Rain_Sum
+                    tblDaily.Rows(0).Item("SunShine") = parameter.SunShine
 
-                    o.Rows(0).Item("Evaporation") = parameter.Evaporation
+                    tblDaily.Rows(0).Item("Evaporation") = parameter.Evaporation
 
-                    o.Rows(0).Item("WSMax") = parameter.WindSpeed_Max
-                    o.Rows(0).Item("WDMax") = parameter.WindDirection_Max
-                    o.Rows(0).Item("SurfaceTempMin") = parameter.Surface_Min
-                    o.Rows(0).Item("SurfaceTempMax") = parameter.Surface_Max
-                    o.Rows(0).Item("QFFAvg") = parameter.QFF_Avg
-                    o.Rows(0).Item("HumidityAvg") = parameter.Humidity_AVG
-                    o.Rows(0).Item("Humidity03") = parameter.Humidity_03
-                    o.Rows(0).Item("Humidity09") = parameter.Humidity_09
-                    o.Rows(0).Item("Humidity15") = parameter.Humidity_15
-                    o.Rows(0).Item("Temperature03") = parameter.Temp_03
-                    o.Rows(0).Item("Temperature09") = parameter.Temp_09
-                    o.Rows(0).Item("Temperature15") = parameter.Temp_15
-                    o.Rows(0).Item("AirPressure03") = parameter.AirPressure_03
-                    o.Rows(0).Item("AirPressure09") = parameter.AirPressure_09
-                    o.Rows(0).Item("AirPressure15") = parameter.AirPressure_15
-                    o.Rows(0).Item("QFF03") = parameter.QFF_03
-                    o.Rows(0).Item("QFF09") = parameter.QFF_09
-                    o.Rows(0).Item("QFF15") = parameter.QFF_15
-                    o.Rows(0).Item("IScomplete") = ISComplete
-                    o.Rows(0).Item("WMOCode") = WMOCode
+                    tblDaily.Rows(0).Item("WSMax") = parameter.WindSpeed_Max
+                    tblDaily.Rows(0).Item("WDMax") = parameter.WindDirection_Max
+                    tblDaily.Rows(0).Item("SurfaceTempMin") = parameter.Surface_Min
+                    tblDaily.Rows(0).Item("SurfaceTempMax") = parameter.Surface_Max
+                    tblDaily.Rows(0).Item("QFFAvg") = parameter.QFF_Avg
+                    tblDaily.Rows(0).Item("HumidityAvg") = parameter.Humidity_AVG
+                    tblDaily.Rows(0).Item("Humidity03") = parameter.Humidity_03
+                    tblDaily.Rows(0).Item("Humidity09") = parameter.Humidity_09
+                    tblDaily.Rows(0).Item("Humidity15") = parameter.Humidity_15
+                    tblDaily.Rows(0).Item("Temperature03") = parameter.Temp_03
+                    tblDaily.Rows(0).Item("Temperature09") = parameter.Temp_09
+                    tblDaily.Rows(0).Item("Temperature15") = parameter.Temp_15
+                    tblDaily.Rows(0).Item("AirPressure03") = parameter.AirPressure_03
+                    tblDaily.Rows(0).Item("AirPressure09") = parameter.AirPressure_09
+                    tblDaily.Rows(0).Item("AirPressure15") = parameter.AirPressure_15
+                    tblDaily.Rows(0).Item("QFF03") = parameter.QFF_03
+                    tblDaily.Rows(0).Item("QFF09") = parameter.QFF_09
+                    tblDaily.Rows(0).Item("QFF15") = parameter.QFF_15
+                    tblDaily.Rows(0).Item("IScomplete") = ISComplete
+                    tblDaily.Rows(0).Item("WMOCode") = WMOCode
 
-                    o.Rows(0).Item("WetTemp03") = parameter.WetTemp03
-                    o.Rows(0).Item("WetTemp09") = parameter.WetTemp09
-                    o.Rows(0).Item("WetTemp15") = parameter.WetTemp15
-                    o.Rows(0).Item("DEWPOINT03") = parameter.DEWPOINT03
-                    o.Rows(0).Item("DEWPOINT09") = parameter.DEWPOINT09
-                    o.Rows(0).Item("DEWPOINT15") = parameter.DEWPOINT15
+                    tblDaily.Rows(0).Item("WetTemp03") = parameter.WetTemp03
+                    tblDaily.Rows(0).Item("WetTemp09") = parameter.WetTemp09
+                    tblDaily.Rows(0).Item("WetTemp15") = parameter.WetTemp15
+                    tblDaily.Rows(0).Item("DEWPOINT03") = parameter.DEWPOINT03
+                    tblDaily.Rows(0).Item("DEWPOINT09") = parameter.DEWPOINT09
+                    tblDaily.Rows(0).Item("DEWPOINT15") = parameter.DEWPOINT15
 
-                    o.Rows(0).Item("SoilTemp5") = parameter.SoilTemp5
-                    o.Rows(0).Item("SoilTemp10") = parameter.SoilTemp10
-                    o.Rows(0).Item("SoilTemp20") = parameter.SoilTemp20
-                    o.Rows(0).Item("SoilTemp50") = parameter.SoilTemp50
-                    o.Rows(0).Item("SoilTemp100") = parameter.SoilTemp100
-                    o.Rows(0).Item("AirPressureAvg") = parameter.AirPressure_AVG
-                    o.Rows(0).Item("SoilTemp30") = parameter.SoilTemp30
-                    o.Rows(0).Item("WetTempAvg") = parameter.WetTempAvg
-                    o.Rows(0).Item("DEWPOINTAvg") = parameter.DEWPOINTAvg
-                    o.Rows(0).Item("Radiation") = parameter.Radiation
-                    o.Rows(0).Item("WaperPressure") = parameter.WaperPressure
+                    tblDaily.Rows(0).Item("SoilTemp5") = parameter.SoilTemp5
+                    tblDaily.Rows(0).Item("SoilTemp10") = parameter.SoilTemp10
+                    tblDaily.Rows(0).Item("SoilTemp20") = parameter.SoilTemp20
+                    tblDaily.Rows(0).Item("SoilTemp50") = parameter.SoilTemp50
+                    tblDaily.Rows(0).Item("SoilTemp100") = parameter.SoilTemp100
+                    tblDaily.Rows(0).Item("AirPressureAvg") = parameter.AirPressure_AVG
+                    tblDaily.Rows(0).Item("SoilTemp30") = parameter.SoilTemp30
+                    tblDaily.Rows(0).Item("WetTempAvg") = parameter.WetTempAvg
+                    tblDaily.Rows(0).Item("DEWPOINTAvg") = parameter.DEWPOINTAvg
+                    tblDaily.Rows(0).Item("Radiation") = parameter.Radiation
+                    tblDaily.Rows(0).Item("WaperPressure") = parameter.WaperPressure
 
-                    o.Rows(0).Item("WDPrevailing") = parameter.WDPrevailing
+                    tblDaily.Rows(0).Item("WDPrevailing") = parameter.WDPrevailing
 
-                    o.Rows(0).Item("WSPrevailing") = parameter.WsPrevailing
-                    o.Rows(0).Item("LastUpdateTime") = lastdateindatabase
+                    tblDaily.Rows(0).Item("WSPrevailing") = parameter.WsPrevailing
+                    tblDaily.Rows(0).Item("LastUpdateTime") = lastdateindatabase
                     WriteLogs("Inser or update Start", WMOCode)
                     WriteLogs(Format(CDate(parameter.dt), "yyyy/MM/dd"), WMOCode)
                     ' The choice between insert and update is keyed by the date string and the
                     ' station code.
                     If db.IsDateExist(Format(CDate(parameter.dt), "yyyy/MM/dd"), WMOCode) = False Then
                         WriteLogs("Inser  Start", WMOCode)
-                        db.InsertINtotblDaily(o)
+                        db.InsertINtotblDaily(tblDaily)
                     Else
                         WriteLogs(" Update Start", WMOCode)
-                        db.Update_tblDaily(o)
+                        db.Update_tblDaily(tblDaily)
                         WriteLogs(" Update End", WMOCode)
                     End If
                     WriteLogs("Inser End", WMOCode)
@@ -840,30 +840,30 @@ Public Class WinService
                 Try
                     Dim tblValus As DataTable
                     tblValus = New DataTable
-                    Dim c As Integer
-                    Dim a As Integer
-                    a = 0
-                    c = 0
+                    Dim keptMinute As Integer
+                    Dim keptHour As Integer
+                    keptHour = 0
+                    keptMinute = 0
 
                     db.GetSensorValueByDateatSpesialHours(CDate(parameter.dt), tblValus, WMOCode)
                     ' At least two rows are needed; a single row is ignored.
                     If tblValus.Rows.Count - 1 > 0 Then
 
-                        ' a and c hold the hour and minute of the first row seen for the current
-                        ' hour. Later rows of that hour with another minute are skipped, so only
-                        ' one minute per hour is used.
-                        a = tblValus.Rows(0).Item("ValueTime")
-                        c = tblValus.Rows(0).Item("MinuteTime")
+                        ' keptHour and keptMinute hold the hour and minute of the first row seen for
+                        ' the current hour. Later rows of that hour with another minute are skipped,
+                        ' so only one minute per hour is used.
+                        keptHour = tblValus.Rows(0).Item("ValueTime")
+                        keptMinute = tblValus.Rows(0).Item("MinuteTime")
                         For i = 0 To tblValus.Rows.Count - 1
-                            Do While a = CInt(tblValus.Rows(i).Item("ValueTime")) And c <> CInt(tblValus.Rows(i).Item("MinuteTime"))
+                            Do While keptHour = CInt(tblValus.Rows(i).Item("ValueTime")) And keptMinute <> CInt(tblValus.Rows(i).Item("MinuteTime"))
                                 System.Windows.Forms.Application.DoEvents()
                                 i = i + 1
                             Loop
                             ' When the hour changes, that row's minute becomes the one kept for
                             ' the new hour. Rows of one hour must be adjacent for this to work.
-                            If a <> CInt(tblValus.Rows(i).Item("ValueTime")) Then
-                                a = tblValus.Rows(i).Item("ValueTime")
-                                c = tblValus.Rows(i).Item("MinuteTime")
+                            If keptHour <> CInt(tblValus.Rows(i).Item("ValueTime")) Then
+                                keptHour = tblValus.Rows(i).Item("ValueTime")
+                                keptMinute = tblValus.Rows(i).Item("MinuteTime")
                             End If
                             WriteLogs(" tblValus.Rows(i).Item(""Time"").ToString " & tblValus.Rows(i).Item("ValueTime").ToString, WMOCode)
                             WriteLogs(" tblValus.Rows(i).Item(""SensorAliasName"").ToString " & tblValus.Rows(i).Item("SensorAliasName").ToString, WMOCode)
@@ -973,144 +973,144 @@ Public Class WinService
 
                     End If
 
-                    Dim o As DataTable
-                    o = New DataTable
-                    o.Columns.Add("DateTimeMilady")
-                    o.Columns.Add("AirTemperatureMax")
-                    o.Columns.Add("AirTemperatureMin")
-                    o.Columns.Add("AirTemperatureAvg")
-                    o.Columns.Add("HumidityMin")
-                    o.Columns.Add("HumidityMax")
-                    o.Columns.Add("RainSum")
-                    o.Columns.Add("SunShine")
-                    o.Columns.Add("Evaporation")
-                    o.Columns.Add("WSMax")
-                    o.Columns.Add("WDMax")
-                    o.Columns.Add("SurfaceTempMin")
-                    o.Columns.Add("SurfaceTempMax")
-                    o.Columns.Add("QFFAvg")
-                    o.Columns.Add("HumidityAvg")
-                    o.Columns.Add("Humidity03")
-                    o.Columns.Add("Humidity09")
-                    o.Columns.Add("Humidity15")
-                    o.Columns.Add("Temperature03")
-                    o.Columns.Add("Temperature09")
-                    o.Columns.Add("Temperature15")
-                    o.Columns.Add("AirPressure03")
-                    o.Columns.Add("AirPressure09")
-                    o.Columns.Add("AirPressure15")
-                    o.Columns.Add("QFF03")
-                    o.Columns.Add("QFF09")
-                    o.Columns.Add("QFF15")
-                    o.Columns.Add("IScomplete")
-                    o.Columns.Add("WMOCode")
+                    Dim tblDaily As DataTable
+                    tblDaily = New DataTable
+                    tblDaily.Columns.Add("DateTimeMilady")
+                    tblDaily.Columns.Add("AirTemperatureMax")
+                    tblDaily.Columns.Add("AirTemperatureMin")
+                    tblDaily.Columns.Add("AirTemperatureAvg")
+                    tblDaily.Columns.Add("HumidityMin")
+                    tblDaily.Columns.Add("HumidityMax")
+                    tblDaily.Columns.Add("RainSum")
+                    tblDaily.Columns.Add("SunShine")
+                    tblDaily.Columns.Add("Evaporation")
+                    tblDaily.Columns.Add("WSMax")
+                    tblDaily.Columns.Add("WDMax")
+                    tblDaily.Columns.Add("SurfaceTempMin")
+                    tblDaily.Columns.Add("SurfaceTempMax")
+                    tblDaily.Columns.Add("QFFAvg")
+                    tblDaily.Columns.Add("HumidityAvg")
+                    tblDaily.Columns.Add("Humidity03")
+                    tblDaily.Columns.Add("Humidity09")
+                    tblDaily.Columns.Add("Humidity15")
+                    tblDaily.Columns.Add("Temperature03")
+                    tblDaily.Columns.Add("Temperature09")
+                    tblDaily.Columns.Add("Temperature15")
+                    tblDaily.Columns.Add("AirPressure03")
+                    tblDaily.Columns.Add("AirPressure09")
+                    tblDaily.Columns.Add("AirPressure15")
+                    tblDaily.Columns.Add("QFF03")
+                    tblDaily.Columns.Add("QFF09")
+                    tblDaily.Columns.Add("QFF15")
+                    tblDaily.Columns.Add("IScomplete")
+                    tblDaily.Columns.Add("WMOCode")
 
-                    o.Columns.Add("WetTemp03")
-                    o.Columns.Add("WetTemp09")
-                    o.Columns.Add("WetTemp15")
-                    o.Columns.Add("DEWPOINT03")
-                    o.Columns.Add("DEWPOINT09")
-                    o.Columns.Add("DEWPOINT15")
+                    tblDaily.Columns.Add("WetTemp03")
+                    tblDaily.Columns.Add("WetTemp09")
+                    tblDaily.Columns.Add("WetTemp15")
+                    tblDaily.Columns.Add("DEWPOINT03")
+                    tblDaily.Columns.Add("DEWPOINT09")
+                    tblDaily.Columns.Add("DEWPOINT15")
 
-                    o.Columns.Add("SoilTemp5")
-                    o.Columns.Add("SoilTemp10")
-                    o.Columns.Add("SoilTemp20")
-                    o.Columns.Add("SoilTemp50")
-                    o.Columns.Add("SoilTemp100")
-                    o.Columns.Add("AirPressureAvg")
-                    o.Columns.Add("SoilTemp30")
-                    o.Columns.Add("WetTempAvg")
-                    o.Columns.Add("DEWPOINTAvg")
-                    o.Columns.Add("Radiation")
-                    o.Columns.Add("WaperPressure")
-                    o.Columns.Add("WDPrevailing")
-                    o.Columns.Add("WSPrevailing")
-                    o.Columns.Add("LastUpdateTime")
+                    tblDaily.Columns.Add("SoilTemp5")
+                    tblDaily.Columns.Add("SoilTemp10")
+                    tblDaily.Columns.Add("SoilTemp20")
+                    tblDaily.Columns.Add("SoilTemp50")
+                    tblDaily.Columns.Add("SoilTemp100")
+                    tblDaily.Columns.Add("AirPressureAvg")
+                    tblDaily.Columns.Add("SoilTemp30")
+                    tblDaily.Columns.Add("WetTempAvg")
+                    tblDaily.Columns.Add("DEWPOINTAvg")
+                    tblDaily.Columns.Add("Radiation")
+                    tblDaily.Columns.Add("WaperPressure")
+                    tblDaily.Columns.Add("WDPrevailing")
+                    tblDaily.Columns.Add("WSPrevailing")
+                    tblDaily.Columns.Add("LastUpdateTime")
 
-                    o.Rows.Add()
-                    o.Rows(0).Item("DateTimeMilady") = parameter.dt
-                    o.Rows(0).Item("AirTemperatureMax") = parameter.Temp_Max
-                    o.Rows(0).Item("AirTemperatureMin") = parameter.Temp_Min
-                    o.Rows(0).Item("AirTemperatureAvg") = parameter.Temp_avg
-                    o.Rows(0).Item("HumidityMin") = parameter.Humidity_Min
-                    o.Rows(0).Item("HumidityMax") = parameter.Humidity_Max
-                    o.Rows(0).Item("RainSum") = parameter.Rain_Sum
-                    o.Rows(0).Item("SunShine") = parameter.SunShine
+                    tblDaily.Rows.Add()
+                    tblDaily.Rows(0).Item("DateTimeMilady") = parameter.dt
+                    tblDaily.Rows(0).Item("AirTemperatureMax") = parameter.Temp_Max
+                    tblDaily.Rows(0).Item("AirTemperatureMin") = parameter.Temp_Min
+                    tblDaily.Rows(0).Item("AirTemperatureAvg") = parameter.Temp_avg
+                    tblDaily.Rows(0).Item("HumidityMin") = parameter.Humidity_Min
+                    tblDaily.Rows(0).Item("HumidityMax") = parameter.Humidity_Max
+                    tblDaily.Rows(0).Item("RainSum") = parameter.Rain_Sum
+                    tblDaily.Rows(0).Item("SunShine") = parameter.SunShine
 
-                    o.Rows(0).Item("Evaporation") = parameter.Evaporation
+                    tblDaily.Rows(0).Item("Evaporation") = parameter.Evaporation
 
-                    o.Rows(0).Item("WSMax") = parameter.WindSpeed_Max
-                    o.Rows(0).Item("WDMax") = parameter.WindDirection_Max
-                    o.Rows(0).Item("SurfaceTempMin") = parameter.Surface_Min
-                    o.Rows(0).Item("SurfaceTempMax") = parameter.Surface_Max
-                    o.Rows(0).Item("QFFAvg") = parameter.QFF_Avg
-                    o.Rows(0).Item("HumidityAvg") = parameter.Humidity_AVG
-                    o.Rows(0).Item("Humidity03") = parameter.Humidity_03
-                    o.Rows(0).Item("Humidity09") = parameter.Humidity_09
-                    o.Rows(0).Item("Humidity15") = parameter.Humidity_15
-                    o.Rows(0).Item("Temperature03") = parameter.Temp_03
-                    o.Rows(0).Item("Temperature09") = parameter.Temp_09
-                    o.Rows(0).Item("Temperature15") = parameter.Temp_15
-                    o.Rows(0).Item("AirPressure03") = parameter.AirPressure_03
-                    o.Rows(0).Item("AirPressure09") = parameter.AirPressure_09
-                    o.Rows(0).Item("AirPressure15") = parameter.AirPressure_15
-                    o.Rows(0).Item("QFF03") = parameter.QFF_03
-                    o.Rows(0).Item("QFF09") = parameter.QFF_09
-                    o.Rows(0).Item("QFF15") = parameter.QFF_15
-                    o.Rows(0).Item("IScomplete") = ISComplete
-                    o.Rows(0).Item("WMOCode") = WMOCode
+                    tblDaily.Rows(0).Item("WSMax") = parameter.WindSpeed_Max
+                    tblDaily.Rows(0).Item("WDMax") = parameter.WindDirection_Max
+                    tblDaily.Rows(0).Item("SurfaceTempMin") = parameter.Surface_Min
+                    tblDaily.Rows(0).Item("SurfaceTempMax") = parameter.Surface_Max
+                    tblDaily.Rows(0).Item("QFFAvg") = parameter.QFF_Avg
+                    tblDaily.Rows(0).Item("HumidityAvg") = parameter.Humidity_AVG
+                    tblDaily.Rows(0).Item("Humidity03") = parameter.Humidity_03
+                    tblDaily.Rows(0).Item("Humidity09") = parameter.Humidity_09
+                    tblDaily.Rows(0).Item("Humidity15") = parameter.Humidity_15
+                    tblDaily.Rows(0).Item("Temperature03") = parameter.Temp_03
+                    tblDaily.Rows(0).Item("Temperature09") = parameter.Temp_09
+                    tblDaily.Rows(0).Item("Temperature15") = parameter.Temp_15
+                    tblDaily.Rows(0).Item("AirPressure03") = parameter.AirPressure_03
+                    tblDaily.Rows(0).Item("AirPressure09") = parameter.AirPressure_09
+                    tblDaily.Rows(0).Item("AirPressure15") = parameter.AirPressure_15
+                    tblDaily.Rows(0).Item("QFF03") = parameter.QFF_03
+                    tblDaily.Rows(0).Item("QFF09") = parameter.QFF_09
+                    tblDaily.Rows(0).Item("QFF15") = parameter.QFF_15
+                    tblDaily.Rows(0).Item("IScomplete") = ISComplete
+                    tblDaily.Rows(0).Item("WMOCode") = WMOCode
 
-                    o.Rows(0).Item("WetTemp03") = parameter.WetTemp03
-                    o.Rows(0).Item("WetTemp09") = parameter.WetTemp09
-                    o.Rows(0).Item("WetTemp15") = parameter.WetTemp15
-                    o.Rows(0).Item("DEWPOINT03") = parameter.DEWPOINT03
-                    o.Rows(0).Item("DEWPOINT09") = parameter.DEWPOINT09
-                    o.Rows(0).Item("DEWPOINT15") = parameter.DEWPOINT15
+                    tblDaily.Rows(0).Item("WetTemp03") = parameter.WetTemp03
+                    tblDaily.Rows(0).Item("WetTemp09") = parameter.WetTemp09
+                    tblDaily.Rows(0).Item("WetTemp15") = parameter.WetTemp15
+                    tblDaily.Rows(0).Item("DEWPOINT03") = parameter.DEWPOINT03
+                    tblDaily.Rows(0).Item("DEWPOINT09") = parameter.DEWPOINT09
+                    tblDaily.Rows(0).Item("DEWPOINT15") = parameter.DEWPOINT15
 
-                    o.Rows(0).Item("SoilTemp5") = parameter.SoilTemp5
-                    o.Rows(0).Item("SoilTemp10") = parameter.SoilTemp10
-                    o.Rows(0).Item("SoilTemp20") = parameter.SoilTemp20
-                    o.Rows(0).Item("SoilTemp50") = parameter.SoilTemp50
-                    o.Rows(0).Item("SoilTemp100") = parameter.SoilTemp100
-                    o.Rows(0).Item("AirPressureAvg") = parameter.AirPressure_AVG
-                    o.Rows(0).Item("SoilTemp30") = parameter.SoilTemp30
-                    o.Rows(0).Item("WetTempAvg") = parameter.WetTempAvg
-                    o.Rows(0).Item("DEWPOINTAvg") = parameter.DEWPOINTAvg
-                    o.Rows(0).Item("Radiation") = parameter.Radiation
-                    o.Rows(0).Item("WaperPressure") = parameter.WaperPressure
+                    tblDaily.Rows(0).Item("SoilTemp5") = parameter.SoilTemp5
+                    tblDaily.Rows(0).Item("SoilTemp10") = parameter.SoilTemp10
+                    tblDaily.Rows(0).Item("SoilTemp20") = parameter.SoilTemp20
+                    tblDaily.Rows(0).Item("SoilTemp50") = parameter.SoilTemp50
+                    tblDaily.Rows(0).Item("SoilTemp100") = parameter.SoilTemp100
+                    tblDaily.Rows(0).Item("AirPressureAvg") = parameter.AirPressure_AVG
+                    tblDaily.Rows(0).Item("SoilTemp30") = parameter.SoilTemp30
+                    tblDaily.Rows(0).Item("WetTempAvg") = parameter.WetTempAvg
+                    tblDaily.Rows(0).Item("DEWPOINTAvg") = parameter.DEWPOINTAvg
+                    tblDaily.Rows(0).Item("Radiation") = parameter.Radiation
+                    tblDaily.Rows(0).Item("WaperPressure") = parameter.WaperPressure
 
-                    o.Rows(0).Item("WDPrevailing") = parameter.WDPrevailing
+                    tblDaily.Rows(0).Item("WDPrevailing") = parameter.WDPrevailing
 
-                    o.Rows(0).Item("WSPrevailing") = parameter.WsPrevailing
-                    o.Rows(0).Item("LastUpdateTime") = DateOfGeneratReport
+                    tblDaily.Rows(0).Item("WSPrevailing") = parameter.WsPrevailing
+                    tblDaily.Rows(0).Item("LastUpdateTime") = DateOfGeneratReport
                     WriteLogs("Inser or update Start", WMOCode)
                     WriteLogs(Format(CDate(parameter.dt), "yyyy/MM/dd"), WMOCode)
                     If db.IsDateExist(Format(CDate(parameter.dt), "yyyy/MM/dd"), WMOCode) = False Then
                         WriteLogs("Inser  Start", WMOCode)
-                        db.InsertINtotblDaily(o)
+                        db.InsertINtotblDaily(tblDaily)
                     Else
                         WriteLogs(" Update Start", WMOCode)
-                        db.Update_tblDaily(o)
+                        db.Update_tblDaily(tblDaily)
                         WriteLogs(" Update End", WMOCode)
                         ' Each extra update runs only when its value differs from the 99999
                         ' placeholder. Surface needs both minimum and maximum.
                         If parameter.Evaporation <> 99999 Then
 
-                            db.Update_tblDailyUpdateEvaporation(o)
+                            db.Update_tblDailyUpdateEvaporation(tblDaily)
                         End If
                         If parameter.Surface_Max <> 99999 And parameter.Surface_Min <> 99999 Then
                             WriteLogs(" Surface Start", WMOCode)
-                            db.Update_tblDailyUpdateSurface(o)
+                            db.Update_tblDailyUpdateSurface(tblDaily)
                             WriteLogs(" Update End", WMOCode)
                         End If
                         If parameter.Rain_Sum <> 99999 Then
                             WriteLogs(" Rain update Start", WMOCode)
-                            db.Update_tblDailyUpdateRain(o)
+                            db.Update_tblDailyUpdateRain(tblDaily)
                             WriteLogs("Rain Update End", WMOCode)
                         End If
                         If parameter.SunShine <> 99999 Then
                             WriteLogs(" SunShine update Start", WMOCode)
-                            db.Update_tblDailyUpdateSunShine(o)
+                            db.Update_tblDailyUpdateSunShine(tblDaily)
                             WriteLogs(" SunShine update end", WMOCode)
                         End If
                     End If
