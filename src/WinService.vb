@@ -1207,11 +1207,11 @@ Public Class WinService
 
             foldeName = Format(DateAdd(DateInterval.Day, -7, Date.Now), "yyyyMMdd")
             If Directory.Exists(My.Application.Info.DirectoryPath & "\log\" & foldeName) Then
-                Dim foldername1 As Object
+                Dim fileName As Object
                 ' Files are deleted first because a non-recursive Directory.Delete fails on a
                 ' folder that is not empty. A subfolder makes it fail, and that error is dropped.
-                For Each foldername1 In Directory.GetFiles(My.Application.Info.DirectoryPath & "\log\" & foldeName)
-                    File.Delete(foldername1)
+                For Each fileName In Directory.GetFiles(My.Application.Info.DirectoryPath & "\log\" & foldeName)
+                    File.Delete(fileName)
                 Next
                 Directory.Delete(My.Application.Info.DirectoryPath & "\log\" & foldeName)
             End If
@@ -1262,9 +1262,7 @@ Public Class WinService
             ' exception goes to the outer handler, and the timer is still re-enabled below.
             If My.Settings.GenerateFromSampling = True Then
 
-                Dim dtCurrentHour As DateTime
-                dtCurrentHour = CDate(My.Settings.SampleStart & " 00:00")
-                GenerateReportFromSampling(dtCurrentHour, tblWMOCode(0))
+                GenerateReportFromSampling(CDate(My.Settings.SampleStart & " 00:00"), tblWMOCode(0))
 
 
                 tmrTRTWMO.Enabled = True

@@ -366,7 +366,7 @@ Public Class clsDataBase
         End Try
     End Sub
     Public Function usp_GetStationWMOCodeForDailyGenerateService(ByRef WMOCode As List(Of String))
-        Dim dttblSampling As New DataTable
+        Dim tblStations As New DataTable
 
         Dim DA As New SqlDataAdapter()
         Dim cnGetWMOCode As New SqlConnection()
@@ -386,13 +386,13 @@ Public Class clsDataBase
             End Try
 
             DA.Fill(ds, "usp_GetStationWMOCodeForDailyGenerateService")
-            dttblSampling = ds.Tables("usp_GetStationWMOCodeForDailyGenerateService")
-            For i = 0 To dttblSampling.Rows.Count - 1
+            tblStations = ds.Tables("usp_GetStationWMOCodeForDailyGenerateService")
+            For i = 0 To tblStations.Rows.Count - 1
 
                 ' Codes are appended to the caller's list, which is not cleared first. Calling
                 ' twice with the same list repeats every code. On an error, the codes added before
                 ' the failure stay in the list.
-                WMOCode.Add(dttblSampling.Rows(i)("WMOCode"))
+                WMOCode.Add(tblStations.Rows(i)("WMOCode"))
             Next
         Catch ex As Exception
             WriteSLogs(ex.Message)
@@ -1084,7 +1084,7 @@ Public Class clsDataBase
             Dim DiffusedValue As Double
             Dim RadiationValue As Double
             Dim cmbloggerlogs As Double
-            Dim Hour As Double
+            Dim SunshineSeconds As Double
             ' Longitude and latitude come from the first row returned by usp_GetStationInfo_Load,
             ' whatever wmocode is passed.
             Longitude = tblStationInfo.Rows(0).Item("GPSLongitude")
@@ -1096,7 +1096,7 @@ Public Class clsDataBase
             For X = 0 To tbl.Rows.Count - 1
 
                 ' Rows where either Diffused or Radiation is empty are skipped and add nothing to
-                ' Hour.
+                ' SunshineSeconds.
                 If tbl.Rows(X)("Diffused").ToString = "" Or tbl.Rows(X)("Radiation").ToString = "" Then
 
 
@@ -1106,7 +1106,7 @@ Public Class clsDataBase
                     DiffusedValue = tbl.Rows(X)("Diffused")
                     RadiationValue = tbl.Rows(X)("Radiation")
                     ' cmbloggerlogs is read once for each qualifying row and is the amount each
-                    ' row above the threshold adds to Hour.
+                    ' row above the threshold adds to SunshineSeconds.
                     cmbloggerlogs = GetRegKey("Software\Lordabex\AWS\Config", "cmbloggerlogs")
                     Dim todayDayofyear As Integer = Now.DayOfYear
 
@@ -1150,15 +1150,15 @@ Public Class clsDataBase
                         Dim Rad As Double = Math.PI / 180
                         Dim SunAlt As Double = Math.Asin(Math.Sin(Declination * Rad) * Math.Sin(Latitude * Rad) + Math.Cos(Declination * Rad) * Math.Cos(Latitude * Rad) * Math.Cos(Hrangle * Rad))
                         Dim sunshine As Double = Math.Round((RadiationValue - DiffusedValue) / Math.Sin(SunAlt), 2)
-                        ' Only rows whose computed value is above 120 add cmbloggerlogs to Hour.
-                        ' Rows at or below 120 add nothing.
+                        ' Only rows whose computed value is above 120 add cmbloggerlogs to
+                        ' SunshineSeconds. Rows at or below 120 add nothing.
                         If sunshine > 120 Then
-                            Hour = Hour + cmbloggerlogs
+                            SunshineSeconds = SunshineSeconds + cmbloggerlogs
 
 
                         ElseIf sunshine <= 120 Then
 
-                            Hour = Hour + 0
+                            SunshineSeconds = SunshineSeconds + 0
 
 
                         End If
@@ -1174,9 +1174,9 @@ Public Class clsDataBase
 
             Next
 
-            ' The accumulated Hour is divided by 3600 and rounded to 3 places. For example, 150
-            ' qualifying rows with cmbloggerlogs 60 give 9000 / 3600 = 2.5.
-            Return Math.Round(Hour / 3600, 3)
+            ' The accumulated SunshineSeconds is divided by 3600 and rounded to 3 places. For
+            ' example, 150 qualifying rows with cmbloggerlogs 60 give 9000 / 3600 = 2.5.
+            Return Math.Round(SunshineSeconds / 3600, 3)
 
 
         Catch ex As Exception
