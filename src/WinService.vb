@@ -87,12 +87,10 @@ Public Class WinService
         WriteLogs("getRadiation start", Wmocode)
         Dim dtend As Date
         Dim dtstart As Date
-        Dim tmpdtString As String
         ' The window ends at 18:00 on the report date and starts 24 hours earlier, at 18:00 on the
         ' day before. Only the date part of dt matters, so the clock time in parameter.dt has no
         ' effect here.
-        tmpdtString = Format(dt, "yyyy/MM/dd  " & 18 & ":00:00")
-        dtend = CDate(tmpdtString)
+        dtend = CDate(Format(dt, "yyyy/MM/dd  18:00:00"))
         dtstart = dtend.AddHours(-24)
         Try
             WriteLogs("dtend " & " " & dtend.ToString, Wmocode)
@@ -1238,7 +1236,7 @@ Public Class WinService
         ' that crosses midnight.
         checkDirectory()
         WriteLogs("tmrTRTWMO.Elapsed", "General")
-        Me.WriteLogs("Time is " & Date.Now.Minute, "General")
+        WriteLogs("Time is " & Date.Now.Minute, "General")
         Try
             ' A server processes every station returned by the database; any other type processes
             ' only the single station code stored in the registry.
@@ -1458,9 +1456,8 @@ Public Class WinService
         Try
             Dim theKey As RegistryKey
             Dim sk As RegistryKey
-            Dim cKey As String = KeyAddress
             theKey = Registry.LocalMachine
-            sk = theKey.CreateSubKey(cKey)
+            sk = theKey.CreateSubKey(KeyAddress)
             sk.SetValue(DataName, Value)
             sk.Close()
             theKey.Close()

@@ -35,7 +35,7 @@ Public Class clsDataBase
     ''' Open, return False.
     ''' </summary>
     Public Function Login(ByVal UserName As String, ByVal Password As String) As Boolean
-        Dim CMD As SqlCommand, DR As SqlDataReader
+        Dim CMD As SqlCommand
         Try
             CMD = New SqlCommand("LoginCheck")
             Dim cn As New SqlConnection
@@ -920,7 +920,6 @@ Public Class clsDataBase
     ''' usp_tblDaily_Delete.
     ''' </summary>
     Public Sub DeletfromtblDaily()
-        Dim DA As New SqlDataAdapter()
         Dim cn As New SqlConnection()
         cn.ConnectionString = GetRegKey("Software\Lordabex\AWS\Config", "ICSDBConnectionString")
         Dim cmd As New SqlCommand
@@ -947,7 +946,6 @@ Public Class clsDataBase
     ''' usp_tblFRC_Delete expects.
     ''' </summary>
     Public Sub deletfromtblFrc(ByVal DateTime As String)
-        Dim DA As New SqlDataAdapter()
         Dim cn As New SqlConnection()
         cn.ConnectionString = GetRegKey("Software\Lordabex\AWS\Config", "ICSDBConnectionString")
         Dim cmd As New SqlCommand
